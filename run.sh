@@ -35,7 +35,7 @@ if [ "${1:-}" = test ]; then
     line loop
     export DEVICE_PORT="$work/gnss" LOOP_PORT="$work/loop" LOOP_PEER="$work/loop.peer"
     display mono "${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe" \
-        tests/bin/Debug/net48/WindowsApplication1.Tests.dll
+        tests/bin/Debug/net48/WindowsApplication1.Tests.dll -verbose
 else
     dotnet build -nologo -v q src
     echo "Serial port for the window: $work/gnss (Modbus address 1)"

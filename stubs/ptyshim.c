@@ -19,13 +19,15 @@ int ioctl(int fd, unsigned long request, ...)
     if (!real_ioctl)
         real_ioctl = (int (*)(int, unsigned long, ...))dlsym(RTLD_NEXT, "ioctl");
     int result = real_ioctl(fd, request, arg);
-    if (result == -1 && errno == ENOTTY && request == TIOCMGET) {
-        *arg = modem_lines;
-        return 0;
-    }
-    if (result == -1 && errno == ENOTTY && request == TIOCMSET) {
-        modem_lines = *arg;
-        return 0;
+    if (result == -1 && errno == ENOTTY) {
+        if (request == TIOCMGET) {
+            *arg = modem_lines;
+            return 0;
+        }
+        if (request == TIOCMSET) {
+            modem_lines = *arg;
+            return 0;
+        }
     }
     return result;
 }

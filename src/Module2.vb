@@ -7,7 +7,7 @@ Module Module2
     Public Const MAX_CMDS As Int16 = 50
     Public Const MAX_DTS As Int16 = 3              'Digital Meters
     Public Const MAX_REGS As Int16 = 115           'Hold & Input Regs
-    Public Const MAX_INREGS As Int32 = 0           'Input Status
+    Public Const MAX_INREGS As Int32 = MAX_REGS    'Input Status
     Public Const MAXSTATUS As Int16 = 0            'Status Factors
     Public Const MAXBUF As Int16 = 400             'Max Ser Buffer
     Public Const MAX_OD_PULSE As Int16 = 10
@@ -603,7 +603,7 @@ Module Module2
     End Sub
 
     '********   Write Holding Register to Modbus Device ********
-    Sub WriteHoldReg_Modbus(RTUAddr As Int16, StartReg As Int16, lReg As Int16)
+    Sub WriteHoldReg_Modbus(RTUAddr As Int16, StartReg As Int16, lReg As Integer)
         RxStartReg = StartReg
         RxModFunc = 6
         RxRTUAddr = RTUAddr
@@ -916,7 +916,9 @@ Module Module2
                 For indx = 0 To 7
                     shift_value = 2 ^ indx
                     If (k * 8) + indx < RxNoOfRegs Then
-                        If (InBuf(3 + k) And shift_value) Then
+                        If the_function_code = 2 Then
+                            InputStatus(RxStartReg + (k * 8) + indx) = IIf(InBuf(3 + k) And shift_value, 1, 0)
+                        ElseIf (InBuf(3 + k) And shift_value) Then
                             CoilStatus(RxStartReg + (k * 8) + indx) = 1
                         Else
                             CoilStatus(RxStartReg + (k * 8) + indx) = 0
@@ -959,7 +961,7 @@ Module Module2
                 Exit Sub
             End If
             start_byte = 3
-            init_reg = readregstart * 100                    'start storing at this address
+            init_reg = readregstart                          'start storing at this address
             For k = 1 To RxNoOfRegs                                 'reads regs from buffer, saves into registers
                 InputRegs(init_reg) = InBuf(start_byte)
                 InputRegs(init_reg) = (InputRegs(init_reg) * 256) + InBuf(start_byte + 1)

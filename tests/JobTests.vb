@@ -44,12 +44,16 @@ Public Class JobTests
     Public Sub Write_sets_the_selected_register()
         Dim form As frmMain = Connect()
         Try
-            form.DataGridView1.CurrentCell = form.DataGridView1.Rows(5).Cells(1)
-            form.txtValue.Text = "21"
-            form.btnWrite.PerformClick()
-            WaitFor(Function() Not IsDBNull(dtTest.Rows(5)("Value")))
-            form.btnRead.PerformClick()
-            WaitFor(Function() dtTest.Rows(5)("Value").ToString() = "21")
+            'the second value is above 32767
+            For Each change In {(row:=5, value:="21"), (row:=7, value:="40000")}
+                dtTest.Rows(change.row)("Value") = DBNull.Value
+                form.DataGridView1.CurrentCell = form.DataGridView1.Rows(change.row).Cells(1)
+                form.txtValue.Text = change.value
+                form.btnWrite.PerformClick()
+                WaitFor(Function() Not IsDBNull(dtTest.Rows(change.row)("Value")))
+                form.btnRead.PerformClick()
+                WaitFor(Function() dtTest.Rows(change.row)("Value").ToString() = change.value)
+            Next
             Assert.Equal("12", dtTest.Rows(4)("Value"))
             Assert.Equal("11", dtTest.Rows(6)("Value"))
         Finally

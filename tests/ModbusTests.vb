@@ -53,6 +53,14 @@ Public Class ModbusTests
             Assert.Equal({0, 0}, HoldRegs.Take(2))
             Assert.Equal(1, receive({&H1, &H3, &H4, &H0, &H7, &H0, &H9, &H8B, &HF4}))
             Assert.Equal({7, 9}, HoldRegs.Take(2))
+            'coils and input registers from a start above zero
+            ReadCoils_Modbus(1, 3, 10)
+            Assert.Equal(1, receive({&H1, &H1, &H2, &H5, &H2, &H3B, &H6D}))
+            Assert.Equal(New Byte() {1, 0, 1, 0, 0, 0, 0, 0, 0, 1}, CoilStatus.Skip(3).Take(10))
+            readregstart = 2
+            ReadInputRegs_Modbus(1, 2, 2)
+            Assert.Equal(1, receive({&H1, &H4, &H4, &H0, &H7, &H9C, &H40, &H22, &HB5}))
+            Assert.Equal({7, 40000}, InputRegs.Skip(2).Take(2))
         Finally
             peer.Dispose()
             form.Dispose()

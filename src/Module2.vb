@@ -616,7 +616,7 @@ Module Module2
         lReg = lReg And 65535
         OutBuf(4) = lReg \ 256                      'HiByte of value
         OutBuf(5) = lReg Mod 256
-        CRC16(1, 6, 1)
+        CRC16(1, 6, OUTP)
         OutBuf(6) = CRCHi
         OutBuf(7) = CRCLo
         SerialOut(7)
@@ -644,7 +644,7 @@ Module Module2
             OutBuf(iCount + 1) = HoldRegs(m) Mod 256
             iCount = iCount + 2
         Next m
-        CRC16(1, iCount, 1)
+        CRC16(1, iCount, OUTP)
         OutBuf(iCount) = CRCHi
         OutBuf(iCount + 1) = CRCLo
         SerialOut(iCount + 1)      'no of data bytes
@@ -662,7 +662,7 @@ Module Module2
         OutBuf(3) = StartReg Mod 256                'LoByte of Register
         OutBuf(4) = State                           'Coil state
         OutBuf(5) = 0
-        CRC16(1, 6, 1)                              'calc crc of rtu + func code + 4 data bytes
+        CRC16(1, 6, OUTP)                           'calc crc of rtu + func code + 4 data bytes
         OutBuf(6) = CRCHi
         OutBuf(7) = CRCLo
         SerialOut(7)
@@ -706,7 +706,7 @@ Module Module2
             k = k + 1
             m = m + 16
         Next
-        CRC16(0, k, 1)
+        CRC16(0, k, OUTP)
         OutBuf(k) = CRCHi
         k = k + 1
         OutBuf(k) = CRCLo
@@ -730,7 +730,7 @@ Module Module2
         OutBuf(3) = first_coil Mod 256                              'lo order byte of start register
         OutBuf(4) = number_of_coils \ 256                           'hi order byte of number of coils to read
         OutBuf(5) = number_of_coils Mod 256                         'lo order byte of number of coils to read
-        CRC16(0, 6, 1)                                              'calc crc of rtu + func code + 4 data bytes
+        CRC16(0, 6, OUTP)                                           'calc crc of rtu + func code + 4 data bytes
         OutBuf(6) = CRCHi
         OutBuf(7) = CRCLo
         SerialOut(7)
@@ -748,7 +748,7 @@ Module Module2
         OutBuf(3) = StartReg Mod 256                             'lo order byte of start register
         OutBuf(4) = NoOfRegs \ 256                               'hi order byte of number of reg to Read
         OutBuf(5) = NoOfRegs Mod 256                             'lo order byte of number of reg to Read
-        CRC16(0, 6, 1)                                           'calc crc of rtu + func code + 4 data bytes
+        CRC16(0, 6, OUTP)                                        'calc crc of rtu + func code + 4 data bytes
         OutBuf(6) = CRCHi
         OutBuf(7) = CRCLo
         SerialOut(7)
@@ -765,7 +765,7 @@ Module Module2
         OutBuf(3) = StartReg Mod 256                             'lo order byte of start register
         OutBuf(4) = NoOfRegs \ 256                               'hi order byte of number of reg to Read
         OutBuf(5) = NoOfRegs Mod 256                             'lo order byte of number of reg to Read
-        CRC16(0, 6, 1)                                           'calc crc of rtu + func code + 4 data bytes
+        CRC16(0, 6, OUTP)                                        'calc crc of rtu + func code + 4 data bytes
         OutBuf(6) = CRCHi
         OutBuf(7) = CRCLo
         SerialOut(7)
@@ -786,7 +786,7 @@ Module Module2
         OutBuf(3) = StartReg Mod 256                            'lo order byte of start register
         OutBuf(4) = NoOfRegs \ 256                              'hi order byte of number of reg to read
         OutBuf(5) = NoOfRegs Mod 256                            'lo order byte of number of reg to read
-        CRC16(Index, 6, 1)                                      'calc crc of rtu + func code + 4 data bytes
+        CRC16(Index, 6, OUTP)                                   'calc crc of rtu + func code + 4 data bytes
         OutBuf(6) = CRCHi
         OutBuf(7) = CRCLo
         SerialOut(7)

@@ -78,11 +78,9 @@ Module Module2
             CRCHi = CRCHi And 255
             CRCLo = CRCL(K)
         Next I
-        Dim crclchar1 As Int16 = CRCHi And 255
-        Dim crclchar2 As Int16 = CRCLo And 255
-        TwoBytes = crclchar1
+        TwoBytes = CRCHi And 255
         TwoBytes = TwoBytes * 256
-        TwoBytes = TwoBytes + crclchar2
+        TwoBytes = TwoBytes + (CRCLo And 255)
         Return TwoBytes
     End Function
 
